@@ -38,7 +38,7 @@ Partial Public Class PharmacyAjaxRequest
                 strname = HighlightWords(objRow("ICC_DESC").ToString, arrWords)
 
                 strvalueexpr = ""
-                objstrBuilder.AppendLine("<li><a href=""javascript:InsertDiagnosis('" & JsArg(objRow("IC_CODE").ToString.Trim) & "','" + JsArg(objRow("ICC_DESC").ToString.Trim.Replace("'", "")) + "','" & JsArg(objRow("ICC_VERSION").ToString.Trim) & "','" & JsArg(sMode) & "','" & JsArg(objRow("IT_CODE").ToString.Trim) & "');"">" & strname & HttpUtility.HtmlEncode(objRow("ICC_DESC").ToString.Trim) & "</a></li>")
+                objstrBuilder.AppendLine("<li><a href=""javascript:InsertDiagnosis('" & JsArg(objRow("IC_CODE").ToString.Trim) & "','" + JsArg(objRow("ICC_DESC").ToString.Trim.Replace("'", "")) + "','" & JsArg(objRow("ICC_VERSION").ToString.Trim) & "','" & JsArg(sMode) & "','" & JsArg(objRow("IT_CODE").ToString.Trim) & "');"">" & strname & "</a></li>")
             Next
 
             If objDataTable.Rows.Count > 0 Then

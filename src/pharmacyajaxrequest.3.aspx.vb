@@ -77,9 +77,9 @@ Partial Class PharmacyAjaxRequest
 
             End If
             If ToDate = "" Then
-                wcondt = wcondt & " and  pbillmast.bmd_date BETWEEN TO_DATE ('" & dttold.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss')  And TO_DATE ('" & dttold.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59',  'dd/MM/yyyy hh24:mi:ss')  "
+                wcondt = wcondt & " and  pbillmast.bmd_date BETWEEN TO_DATE ('" & dttold.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss')  And TO_DATE ('" & dttold.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59',  'dd/MM/yyyy hh24:mi:ss')  "
             Else
-                wcondt = wcondt & " and  pbillmast.bmd_date BETWEEN TO_DATE ('" & dttold.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss')  And TO_DATE ('" & dttnew.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59',  'dd/MM/yyyy hh24:mi:ss')  "
+                wcondt = wcondt & " and  pbillmast.bmd_date BETWEEN TO_DATE ('" & dttold.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss')  And TO_DATE ('" & dttnew.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59',  'dd/MM/yyyy hh24:mi:ss')  "
             End If
 
             If IsNothing(billno) = False Then
@@ -289,7 +289,7 @@ Partial Class PharmacyAjaxRequest
             '-----------------------------------------------------------------------------------------------------------------------
 
             wcondt = ""
-            wcondt = wcondt & " and PBILLMAST.PC_CNTRCODE ='" & Session("PHCounter") & "'  and  PBILLMAST.US_CODE ='" & Session("UserCode") & "' and  to_char(pbillmast.bmd_date,'dd/mm/yyyy') ='" & dtt.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "'"
+            wcondt = wcondt & " and PBILLMAST.PC_CNTRCODE ='" & Session("PHCounter") & "'  and  PBILLMAST.US_CODE ='" & Session("UserCode") & "' and  to_char(pbillmast.bmd_date,'dd/mm/yyyy') ='" & dtt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             wcondt = wcondt & " and PBILLMAST.OU_CODE='" & Session("PHCode") & "' "
             dtBills = hicom.PB_DashBoard(wcondt)
             Dim billsum As Integer = 0
@@ -297,7 +297,7 @@ Partial Class PharmacyAjaxRequest
             Dim refundamt As String = ""
             Dim dtReq As New DataTable
             patcode = patcode & "PATDRGREQMST.DRC_MHCODE  ='" & IIf(Session("HoCode") <> Nothing, Session("HoCode"), "") & "'"
-            patcode = patcode & " and TRUNC (PATDRGREQMST.DRD_DATE) = TO_DATE ('" & dtt.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy')  "
+            patcode = patcode & " and TRUNC (PATDRGREQMST.DRD_DATE) = TO_DATE ('" & dtt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy')  "
             dtReq = hicom.GetPendingRequest(patcode, "all")
             sb.AppendLine("         <div id='DivRightSummary' class='LGShadow'  style='height: 464px;'>                  ")
             sb.AppendLine(" 	<h1 style='margin-top: 0px;'>Summary Information</h1>             ")

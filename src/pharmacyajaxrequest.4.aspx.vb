@@ -92,7 +92,7 @@ Partial Public Class PharmacyAjaxRequest
         Try
             Dim strQuery As String
             If Request.Item("CustCode") <> "" Then
-                strQuery = " COMMONMEDICINEMAST.COC_DESC like '%" & sWord.ToUpper().Replace("'", "''") & "%' AND CO_CODE='" & Request.Item("PacCode").Trim().Replace("'", "''") & "')"
+                strQuery = " COMMONMEDICINEMAST.COC_DESC like '%" & sWord.ToUpper().Replace("'", "''") & "%' AND CO_CODE='" & Request.Item("PacCode").Trim().Replace("'", "''") & "'"
             Else
                 strQuery = " COMMONMEDICINEMAST.COC_DESC like '%" & sWord.ToUpper().Replace("'", "''") & "%'"
             End If
@@ -137,7 +137,7 @@ Partial Public Class PharmacyAjaxRequest
         Try
             Dim strQuery As String
             If Request.Item("CustCode") <> "" Then
-                strQuery = " CUC_NAME like '%" & sWord.ToUpper().Replace("'", "''") & "%' AND CU_CODE='" & Request.Item("CustCode").Trim().Replace("'", "''") & "')"
+                strQuery = " CUC_NAME like '%" & sWord.ToUpper().Replace("'", "''") & "%' AND CU_CODE='" & Request.Item("CustCode").Trim().Replace("'", "''") & "'"
             Else
                 strQuery = " CUC_NAME like '%" & sWord.ToUpper().Replace("'", "''") & "%'"
             End If

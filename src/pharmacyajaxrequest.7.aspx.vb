@@ -94,7 +94,53 @@ Partial Public Class PharmacyAjaxRequest
             objUtils.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub
-    Private Sub Billing_GetBatchList(ByVal oucode As String, ByVal code As String, ByVal sId As String, Optional ByVal SearchVal As String = "")
+    Private Sub OutletList(Optional ByVal SearchVal As String = "")
+        Dim _PharBll As New PharmacyBLL
+        Dim _DT As New DataTable
+        Dim _HTML As New StringBuilder
+        Try
+            _DT = _PharBll.GetOutletsByName(SearchVal)
+            If _DT.Rows.Count > 0 Then
+                _HTML.AppendLine("<Ul>")
+                For Each dr As DataRow In _DT.Rows
+                    _HTML.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertOutlet('" & JsArg(dr("PHC_NAME")) & "','" & JsArg(dr("OU_CODE")) & "');"">" & HighlightMatch(dr("PHC_NAME").ToString(), SearchVal) & "</a></li>")
+                Next
+                _HTML.AppendLine("</Ul>")
+            Else
+                _HTML.AppendLine("<Ul>")
+                _HTML.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
+                _HTML.AppendLine("</Ul>")
+            End If
+            Response.Write(_HTML.ToString)
+        Catch ex As Exception
+            Dim objUtils As New GenFunction
+            objUtils.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+        End Try
+    End Sub
+    Private Sub GetRgbDetails(Optional ByVal SearchVal As String = "")
+        Dim _PharBll As New PharmacyBLL
+        Dim _DT As New DataTable
+        Dim _HTML As New StringBuilder
+        Try
+            _DT = _PharBll.GetRgbDetails(SearchVal)
+            If _DT.Rows.Count > 0 Then
+                _HTML.AppendLine("<Ul>")
+                For Each dr As DataRow In _DT.Rows
+                    _HTML.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertRgbDetails('" & JsArg(dr("RG_CODE")) & "','" & JsArg(dr("RGC_DESC")) & "','" & JsArg(dr("RGC_VALUE")) & "');"">" & HighlightMatch(dr("RGC_DESC").ToString(), SearchVal) & "</a></li>")
+                Next
+                _HTML.AppendLine("</Ul>")
+            Else
+                _HTML.AppendLine("<Ul>")
+                _HTML.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
+                _HTML.AppendLine("</Ul>")
+            End If
+            Response.Write(_HTML.ToString)
+        Catch ex As Exception
+            Dim objUtils As New GenFunction
+            objUtils.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+        End Try
+    End Sub
+    Private Sub Billing_GetBatchListByStock(ByVal oucode As String, ByVal code As String, ByVal sId As String, ByVal saletype As String, Optional ByVal SearchVal As String = "")
         Dim _PharBll As New PharmacyBLL
         Dim _DT As New DataTable
         Dim _HTML As New StringBuilder
