@@ -169,7 +169,7 @@ Partial Public Class PharmacyAjaxRequest
                 Sq.AppendLine("<td width='20%'>OPD</td>")
                 Sq.AppendLine("<td>")
                 Sq.AppendLine(" <span id='DoctorContentPlaceHolder_lblopd' >" + dt.Rows(0)("OPDC_DESC").ToString + "</span>")
-                Sq.AppendLine("  <input id=OPDcode' type='hidden'  value=" + dt.Rows(0)("PHC_OPDCODE").ToString + " />")
+                Sq.AppendLine("  <input id='OPDcode' type='hidden'  value=" + dt.Rows(0)("PHC_OPDCODE").ToString + " />")
                 Sq.AppendLine("</td>")
             End If
             Sq.AppendLine("<td>")

@@ -46,7 +46,7 @@ Public Class SetupTests
         Dim s = Site.SignedIn("U6")
         Dim withOpd = s.Page("PB_SetBLOPD", "oucode", "O61")
         Assert.Contains("<span id='DoctorContentPlaceHolder_lblopd' >General OPD</span>", withOpd)
-        Assert.Contains("value=OP1 />", withOpd)
+        Assert.Contains("<input id='OPDcode' type='hidden'  value=OP1 />", withOpd)
         Dim withoutOpd = s.Page("PB_SetBLOPD", "oucode", "O62")
         Assert.Contains("<input id='outletwise'", withoutOpd)
         Assert.DoesNotContain("OPD", withoutOpd)
