@@ -30,7 +30,7 @@ Namespace Cylaza.Mediware.CAS.Domain
         End Function
 
         Public Function GetPharmacyByOuCode(ByVal OuCode As String) As DataTable
-            Return Db.Query("SELECT PH_CODE, OU_CODE, PHC_NAME FROM PHARMACY WHERE OU_CODE = @p0", OuCode)
+            Return Db.Query("SELECT PH_CODE FROM PHARMACY WHERE OU_CODE = @p0", OuCode)
         End Function
 #End Region
 
