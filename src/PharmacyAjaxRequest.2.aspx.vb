@@ -161,15 +161,15 @@ Partial Public Class PharmacyAjaxRequest
                 End If
                 ' The counts use the same type and cancel rule as the totals above, so each count
                 ' matches the rows behind its amount.
-                If (row("BMC_CACR") = "O") And (row("BMC_CANCEL") = " ") Then
+                If (row("BMC_CACR").ToString = "O") And (row("BMC_CANCEL") = " ") Then
                     OPTodayCount = OPTodayCount + 1
-                ElseIf (row("BMC_CACR") = "C") And (row("BMC_CANCEL") = " ") Then
+                ElseIf (row("BMC_CACR").ToString = "C") And (row("BMC_CANCEL") = " ") Then
                     CSHTodayCount = CSHTodayCount + 1
-                ElseIf (row("BMC_CACR") = "R") And (row("BMC_CANCEL") = " ") Then
+                ElseIf (row("BMC_CACR").ToString = "R") And (row("BMC_CANCEL") = " ") Then
                     CRDTTodayCount = CRDTTodayCount + 1
-                ElseIf (row("BMC_CACR") = "M") And (row("BMC_CANCEL") = " ") Then
+                ElseIf (row("BMC_CACR").ToString = "M") And (row("BMC_CANCEL") = " ") Then
                     COMPLMTTodayCount = COMPLMTTodayCount + 1
-                ElseIf (row("BMC_CACR") = "I") And (row("BMC_CANCEL") = " ") Then
+                ElseIf (row("BMC_CACR").ToString = "I") And (row("BMC_CANCEL") = " ") Then
                     INPTDSHTodayCount = INPTDSHTodayCount + 1
                 End If
             Next

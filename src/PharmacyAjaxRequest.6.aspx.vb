@@ -30,7 +30,6 @@ Partial Public Class PharmacyAjaxRequest
             End If
             If dt.Rows.Count > 0 Then
 
-                stb.AppendLine("<Ul>")
                 For Each dr As DataRow In dt.Rows
                     ' Splitting on single spaces gives empty entries for repeated or trailing
                     ' spaces; the Length check below skips them.
@@ -39,8 +38,10 @@ Partial Public Class PharmacyAjaxRequest
                     ' markup from the data is shown as text while the highlight tags stay live.
                     color = HttpUtility.HtmlEncode(dr.Item("ITC_DESC").ToString)
                     For i = 0 To Search_.Count - 1
-                        If Search_(i).Length > 0 Then color = MarkSearchTerm(color, SearchVal, "<span style='color:red'>", "</span>")
+                        If Search_(i).Length > 0 Then color = MarkSearchTerm(color, Search_(i), "<<", ">>")
                     Next
+                    color = color.Replace("<<", "<span style='color:red'>")
+                    color = color.Replace(">>", "</span>")
                     ' Card or cash items ("M"), or calls with no scheme code, are never coloured.
                     ' Otherwise only scheme items (SC_STATUS "Y") are coloured: a violet
                     ' background when insurance approval is required and a peach background when
@@ -100,7 +101,6 @@ Partial Public Class PharmacyAjaxRequest
             End If
             If dt.Rows.Count > 0 Then
 
-                stb.AppendLine("<Ul>")
                 For Each dr As DataRow In dt.Rows
                     Search_ = SearchVal.Split(" ")
                     color = HttpUtility.HtmlEncode(dr.Item("MCC_ALIAS").ToString)
@@ -152,7 +152,6 @@ Partial Public Class PharmacyAjaxRequest
             End If
             If dt.Rows.Count > 0 Then
 
-                stb.AppendLine("<Ul>")
                 For Each dr As DataRow In dt.Rows
                     Search_ = SearchVal.Split(" ")
                     ' This list shows and highlights the description rather than the alias, but
@@ -205,7 +204,6 @@ Partial Public Class PharmacyAjaxRequest
             End If
             If dt.Rows.Count > 0 Then
 
-                stb.AppendLine("<Ul>")
                 For Each dr As DataRow In dt.Rows
                     Search_ = SearchVal.Split(" ")
                     color = HttpUtility.HtmlEncode(dr.Item("ITC_DESC").ToString)
@@ -244,8 +242,7 @@ Partial Public Class PharmacyAjaxRequest
 
     ''' <summary>
     ''' Marks every case-insensitive match of one search term in text that is already HTML-encoded.
-    ''' The match is replaced by the encoded term itself, so the highlighted part shows the casing
-    ''' the user typed rather than the stored casing.
+    ''' The match keeps the stored casing of the text.
     ''' </summary>
     Private Shared Function MarkSearchTerm(ByVal encodedText As String, ByVal term As String, ByVal openMark As String, ByVal closeMark As String) As String
         ' The term is encoded the same way as the text so that a term containing an ampersand or
@@ -254,6 +251,6 @@ Partial Public Class PharmacyAjaxRequest
         Dim encodedTerm As String = HttpUtility.HtmlEncode(term)
         ' Regex.Escape makes characters such as ".", "(" or "+" in the typed term match literally
         ' instead of acting as pattern syntax.
-        Return Regex.Replace(encodedText, Regex.Escape(encodedTerm), Function(m As Match) openMark & encodedTerm & closeMark, RegexOptions.IgnoreCase)
+        Return Regex.Replace(encodedText, Regex.Escape(encodedTerm), Function(m As Match) openMark & m.Value & closeMark, RegexOptions.IgnoreCase)
     End Function
 End Class

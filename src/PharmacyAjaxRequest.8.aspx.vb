@@ -47,7 +47,8 @@ Partial Public Class PharmacyAjaxRequest
             Response.Write(objstrBuilder.ToString)
 
         Catch ex As Exception
-            ' On any error nothing is written, so the caller gets an empty response.
+            ' On any error the error is only logged, so the caller gets an empty response.
+            objGenFun.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Exit Sub
         Finally
             objDataTable.Dispose()
@@ -88,6 +89,7 @@ Partial Public Class PharmacyAjaxRequest
             Response.Write(objstrBuilder.ToString)
 
         Catch ex As Exception
+            objGenFun.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Exit Sub
         Finally
             objDataTable.Dispose()
@@ -132,6 +134,7 @@ Partial Public Class PharmacyAjaxRequest
             Response.Write(objstrbuilder.ToString)
 
         Catch ex As Exception
+            objGenFun.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Exit Sub
         Finally
             objtbl.Dispose()

@@ -44,9 +44,9 @@ Partial Public Class PharmacyAjaxRequest
                 Case "PB_SetMHCode"
                     PB_SetMHCodeSession(Request("MH_Code"), Request("Out_Code"), Request("CounterCode"), Request("outletwise"), Request("outletname"))
                 Case "PB_CancelBill"
-                    PB_CancelBill(Request("bmcslno"), "", Request("remarks"), Request("ptno"))
+                    Response.Write(PB_CancelBill(Request("bmcslno"), "", Request("remarks"), Request("ptno")))
                 Case "PB_CancelPendRequest"
-                    PB_CancelPendRequest(Request("drslno"), Request("remarks"), Request("ptno"))
+                    Response.Write(PB_CancelPendRequest(Request("drslno"), Request("remarks"), Request("ptno")))
                 Case "Billing_GetMedicineList"
                     Billing_GetMedicineList(Request("MhCode"), Request("OuCode"), Request("sId"), Request("isZroStock"), Request("schemeCode"), Request("paymentmode"), Request("categoryCode"), Request("OrgItCode"), Request("Ip"), Request("searchval"), Request("cmcode"))
                 Case "GetMedicineList"
@@ -190,7 +190,7 @@ Partial Public Class PharmacyAjaxRequest
         Session.Add("PHOUTLET", outlet)
         Session.Add("OUTLETP", outlet)
 
-        Response.Write(MHCode)
+        Response.Write(HttpUtility.HtmlEncode(MHCode))
 
     End Function
 
@@ -210,7 +210,7 @@ Partial Public Class PharmacyAjaxRequest
         Dim pharmacyBll As New PharmacyBLL
         Dim drCncl As String
         drCncl = pharmacyBll.PB_PendRequisitionCancel(drslno.Trim, "", remarks.Trim.Replace("'", ""))
-        drCncl = pharmacyBll.PB_InsertRemarks(drslno.Trim, Session("UserCode").ToString, remarks, ptno)
+        pharmacyBll.PB_InsertRemarks(drslno.Trim, Session("UserCode").ToString, remarks, ptno)
 
 
         Return (drCncl)

@@ -60,7 +60,7 @@ Partial Public Class PharmacyAjaxRequest
             If DtBarcode.Rows.Count > 0 Then
                 Fset.AppendLine("<Ul>")
                 For Each row As DataRow In DtBarcode.Rows
-                    Fset.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertBarcode('" & row("PDN_BARCODE") & "','" & row("ITC_BATCHNO") & "'," & "'" & row("IT_CODE") & "','" & row("ITC_DESC") & "','" & row("UNC_ALIAS") & "','" & row("ITD_EXPDATE") & "','" & row("ITN_MRP") & "'," & "'" & row("Strip") & "','" & row("docdt") & "','" & row("Sucode") & "','" & row("mrptype") & "','" & row("Pack") & "','" & row("txcode") & "'," & "'" & row("Salesperc") & "','" & row("docno") & "','" & row("doctype") & "','" & row("itcslno") & "','" & row("Rate") & "'," & "'" & row("purtype") & "','" & row("Originalmrp") & "','" & row("Breakable") & "','" & row("BreakQty") & "'," & "'" & row("Stockable") & "','" & row("BatchReqrd") & "','" & JsStringArg(sId) & "','" & row("Cessperc") & "');"">" & HighlightText(row("PDN_BARCODE").ToString(), SearchVal) & "</a></li>")
+                    Fset.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertBarcode('" & row("PDN_BARCODE") & "','" & row("ITC_BATCHNO") & "'," & "'" & row("IT_CODE") & "','" & JsStringArg(row("ITC_DESC").ToString()) & "','" & row("UNC_ALIAS") & "','" & row("ITD_EXPDATE") & "','" & row("ITN_MRP") & "'," & "'" & row("Strip") & "','" & row("docdt") & "','" & row("Sucode") & "','" & row("mrptype") & "','" & row("Pack") & "','" & row("txcode") & "'," & "'" & row("Salesperc") & "','" & row("docno") & "','" & row("doctype") & "','" & row("itcslno") & "','" & row("Rate") & "'," & "'" & row("purtype") & "','" & row("Originalmrp") & "','" & row("Breakable") & "','" & row("BreakQty") & "'," & "'" & row("Stockable") & "','" & row("BatchReqrd") & "','" & JsStringArg(sId) & "','" & row("Cessperc") & "');"">" & HighlightText(row("PDN_BARCODE").ToString(), SearchVal) & "</a></li>")
                 Next
                 Fset.AppendLine("</Ul>")
             Else
@@ -91,7 +91,7 @@ Partial Public Class PharmacyAjaxRequest
 
         Try
             Dim strQuery As String
-            If Request.Item("CustCode") <> "" Then
+            If Request.Item("PacCode") <> "" Then
                 strQuery = " COMMONMEDICINEMAST.COC_DESC like '%" & sWord.ToUpper().Replace("'", "''") & "%' AND CO_CODE='" & Request.Item("PacCode").Trim().Replace("'", "''") & "'"
             Else
                 strQuery = " COMMONMEDICINEMAST.COC_DESC like '%" & sWord.ToUpper().Replace("'", "''") & "%'"
@@ -174,8 +174,7 @@ Partial Public Class PharmacyAjaxRequest
 #End Region
 
     Private Shared Function HighlightText(ByVal text As String, ByVal word As String) As String
-        Dim encodedWord As String = HttpUtility.HtmlEncode(word)
-        Return Regex.Replace(text, Regex.Escape(word), New MatchEvaluator(Function(m As Match) "<span style='color:red'>" & encodedWord & "</span>"), RegexOptions.IgnoreCase)
+        Return Regex.Replace(text, Regex.Escape(word), New MatchEvaluator(Function(m As Match) "<span style='color:red'>" & HttpUtility.HtmlEncode(m.Value) & "</span>"), RegexOptions.IgnoreCase)
     End Function
 
     Private Shared Function JsStringArg(ByVal value As String) As String

@@ -32,7 +32,7 @@ Partial Public Class PharmacyAjaxRequest
                 _HTML.AppendLine("</Ul>")
             Else
                 _HTML.AppendLine("<Ul>")
-                _HTML.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                _HTML.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 _HTML.AppendLine("</Ul>")
             End If
             ' The list is written in one go, and only after every row is built, so an exception
@@ -57,7 +57,7 @@ Partial Public Class PharmacyAjaxRequest
                 _HTML.AppendLine("</Ul>")
             Else
                 _HTML.AppendLine("<Ul>")
-                _HTML.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                _HTML.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 _HTML.AppendLine("</Ul>")
             End If
             Response.Write(_HTML.ToString)
@@ -85,7 +85,7 @@ Partial Public Class PharmacyAjaxRequest
                 _HTML.AppendLine("</Ul>")
             Else
                 _HTML.AppendLine("<Ul>")
-                _HTML.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                _HTML.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 _HTML.AppendLine("</Ul>")
             End If
             Response.Write(_HTML.ToString)
@@ -157,7 +157,7 @@ Partial Public Class PharmacyAjaxRequest
                 _HTML.AppendLine("</Ul>")
             Else
                 _HTML.AppendLine("<Ul>")
-                _HTML.AppendLine("<li><a><span style='color:red'>Batch Not Found</span></a><li>")
+                _HTML.AppendLine("<li><a><span style='color:red'>Batch Not Found</span></a></li>")
                 _HTML.AppendLine("</Ul>")
             End If
             Response.Write(_HTML.ToString)
@@ -190,7 +190,7 @@ Partial Public Class PharmacyAjaxRequest
             ' Matches arrive in ascending, non-overlapping order, so m.Index - pos is never
             ' negative.
             sb.Append(HttpUtility.HtmlEncode(text.Substring(pos, m.Index - pos)))
-            sb.Append("<span style='color:red'>").Append(HttpUtility.HtmlEncode(searchVal)).Append("</span>")
+            sb.Append("<span style='color:red'>").Append(HttpUtility.HtmlEncode(m.Value)).Append("</span>")
             pos = m.Index + m.Length
         Next
         sb.Append(HttpUtility.HtmlEncode(text.Substring(pos)))

@@ -22,15 +22,17 @@ Public Class LookupTests
     <Fact>
     Public Sub PackageMedicineListsTheMatchingPackages()
         Dim answer = List("PB_GetPackageMedicine", "Word", "fever", "ctrlId", "ctl1")
-        Assert.Contains("InsertPackage('FEVER KIT','ctl1','CO61');"">" & "<span style='color:red'>fever</span> KIT</a>", answer)
+        Assert.Contains("InsertPackage('FEVER KIT','ctl1','CO61');"">" & "<span style='color:red'>FEVER</span> KIT</a>", answer)
         Assert.Contains("InsertPackage('FEVER PACK','ctl1','CO62');", answer)
     End Sub
 
     <Fact>
-    Public Sub PackageAndCustomerWithACustCodeListOnlyThatOne()
+    Public Sub PackageWithAPacCodeAndCustomerWithACustCodeListOnlyThatOne()
         Dim package = List("PB_GetPackageMedicine", "Word", "fever", "CustCode", "CU61", "PacCode", "CO62")
         Assert.Contains("InsertPackage('FEVER PACK','CO62');", package)
         Assert.DoesNotContain("CO61", package)
+        Assert.DoesNotContain("CO61", List("PB_GetPackageMedicine", "Word", "fever", "PacCode", "CO62"))
+        Assert.Contains("InsertPackage('FEVER KIT','CO61');", List("PB_GetPackageMedicine", "Word", "fever", "CustCode", "CU61"))
         Dim customer = List("Billing-GetCustomer", "Word", "ramesh", "CustCode", "CU62")
         Assert.Contains("InsertCustomer('RAMESH TRADERS','CU62','GST62');", customer)
         Assert.DoesNotContain("CU61", customer)
@@ -46,13 +48,13 @@ Public Class LookupTests
     <Fact>
     Public Sub CustomerListsTheMatchingCustomers()
         Dim answer = List("Billing-GetCustomer", "Word", "ramesh", "ctrlId", "ctl2")
-        Assert.Contains("InsertCustomer('RAMESH STORES','ctl2','CU61','GST61');"">" & "<span style='color:red'>ramesh</span> STORES</a>", answer)
+        Assert.Contains("InsertCustomer('RAMESH STORES','ctl2','CU61','GST61');"">" & "<span style='color:red'>RAMESH</span> STORES</a>", answer)
         Assert.Contains("InsertCustomer('RAMESH TRADERS','ctl2','CU62','GST62');", answer)
     End Sub
 
     <Fact>
     Public Sub DiscAuthorityListsTheMatchesOrNoDataFound()
-        Assert.Contains("InsertDiscountAuthorityList('Medical Superintendent','DA1');"">Medical <span style='color:red'>super</span>intendent</a>", List("Billing_GetDiscAuthorityList", "searchval", "super"))
+        Assert.Contains("InsertDiscountAuthorityList('Medical Superintendent','DA1');"">Medical <span style='color:red'>Super</span>intendent</a>", List("Billing_GetDiscAuthorityList", "searchval", "super"))
         Assert.Contains("No Data Found", List("Billing_GetDiscAuthorityList", "searchval", "nobody"))
     End Sub
 
@@ -82,7 +84,7 @@ Public Class LookupTests
 
     <Fact>
     Public Sub RgbDetailsListsTheMatchingColours()
-        Assert.Contains("InsertRgbDetails('RG1','Light Blue','173,216,230');"">Light <span style='color:red'>blue</span></a>", List("Param_GetRgbDetails", "searchval", "blue"))
+        Assert.Contains("InsertRgbDetails('RG1','Light Blue','173,216,230');"">Light <span style='color:red'>Blue</span></a>", List("Param_GetRgbDetails", "searchval", "blue"))
         Assert.Contains("No Data Found", List("Param_GetRgbDetails", "searchval", "purple"))
     End Sub
 End Class

@@ -10,6 +10,7 @@ Public Class SetupTests
     <Fact>
     Public Sub SetMHCodeAnswersTheMHCode()
         Assert.Equal("H7", Site.SignedIn("U7").Page("PB_SetMHCode", "MH_Code", "H7", "Out_Code", "O7", "CounterCode", "C7"))
+        Assert.Equal("H&lt;7", Site.SignedIn("U7").Page("PB_SetMHCode", "MH_Code", "H<7", "Out_Code", "O7", "CounterCode", "C7"))
     End Sub
 
     <Fact>
@@ -58,7 +59,7 @@ Public Class SetupTests
         Dim s = Site.SignedIn("U8")
         Dim answer = s.Page("OutletList", "searchval", "casualty")
         Assert.Contains("onclick=""javascript:InsertOutlet('Casualty Store','O81');"">", answer)
-        Assert.Contains("<span style='color:red'>casualty</span> Store", answer)
+        Assert.Contains("<span style='color:red'>Casualty</span> Store", answer)
         Assert.Contains("No Data Found", s.Page("OutletList", "searchval", "nowhere at all"))
     End Sub
 End Class
