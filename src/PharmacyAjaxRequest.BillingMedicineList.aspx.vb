@@ -14,7 +14,7 @@ Partial Public Class PharmacyAjaxRequest
         Dim obj As New PharmacyBLL
         Dim dt As New DataTable
 
-        Dim ListJson As StringBuilder = New StringBuilder
+        Dim ListHtml As StringBuilder = New StringBuilder
         Dim CodeType As String
         Dim fn As New GenFunction
         Dim cnvvalue As Decimal = "0.00"
@@ -23,7 +23,7 @@ Partial Public Class PharmacyAjaxRequest
 
         Dim MedName, StoDef As String
         Dim reminlvl As Decimal
-        Dim lst As String
+        Dim lowStock As String
         Dim breaksplit() As String
         Dim Stock As Decimal
         Dim salper As Decimal = "1"
@@ -37,7 +37,7 @@ Partial Public Class PharmacyAjaxRequest
             End If
             dt = obj.GetMedicineList(MhCode, OuCode, isZroStock, schemecode, categoryCode, OrgItCode, ip, SearchVal, cmCode, Isgen)
             If dt.Rows.Count > 0 Then
-                ListJson.AppendLine("<Ul>")
+                ListHtml.AppendLine("<Ul>")
             End If
             If dt.Rows.Count > 0 Then
                 For Each row As DataRow In dt.Rows
@@ -45,9 +45,9 @@ Partial Public Class PharmacyAjaxRequest
                     Stock = If(IsDBNull(row("Stock")), 0, row("Stock"))
                     reminlvl = If(IsDBNull(row("Itn_Reminlvl")), 0, row("Itn_Reminlvl"))      'ITN_REMINLVL
                     If Stock < reminlvl Then
-                        lst = "Y"
+                        lowStock = "Y"
                     Else
-                        lst = "N"
+                        lowStock = "N"
                     End If
                     breaksplit = SearchVal.Split(" "c)
 
@@ -103,7 +103,7 @@ Partial Public Class PharmacyAjaxRequest
                         End If
                     End If
 
-                    If lst = "Y" Then
+                    If lowStock = "Y" Then
                         CodeType = CodeType & "L"
                         MedName = MedName & "&nbsp<span style='border-left:thick solid #cc00cc;float:none;width: 0px;background-color: #26A65B; !important;height:4px !important;'></span>"
                     Else
@@ -111,23 +111,23 @@ Partial Public Class PharmacyAjaxRequest
                     End If
                     If paymentmode = "M" Or schemecode = "" Then
 
-                        ListJson.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(row("ITC_DESC")) & "','" & Server.UrlEncode(row("IT_CODE")) & "','" & row("MC_CODE") & "','" & row("MCC_ALIAS") & "','" & row("ITC_DEFSALETYPE") & "','" & row("INS_APPROVALREQ") & "','" & row("SC_STATUS") & "','" & row("UNC_ALIAS") & "','" & row("ITC_BREAKABLE") & "','" & row("ITN_BREAKQTY") & "','" & row("MCC_BATCHRQD") & "','" & row("MCC_STOCKABLE") & "','" & row("ITN_GENDISPER") & "','" & row("ITN_MRP") & "','" & row("ITN_ORIGINALMRP") & "','" & row("TXC_DESC") & "','" & row("TX_CODE") & "','" & row("TXN_SALPER") & "','" & row("Itn_Sgstper") & "','" & row("Itn_Cgstper") & "','" & row("Itc_Drgcode") & "','" & CodeType & "','" & sId & "','" & row("TXN_CESSPER") & "');"">" & MedName & "</a></li>")
+                        ListHtml.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(row("ITC_DESC")) & "','" & Server.UrlEncode(row("IT_CODE")) & "','" & row("MC_CODE") & "','" & row("MCC_ALIAS") & "','" & row("ITC_DEFSALETYPE") & "','" & row("INS_APPROVALREQ") & "','" & row("SC_STATUS") & "','" & row("UNC_ALIAS") & "','" & row("ITC_BREAKABLE") & "','" & row("ITN_BREAKQTY") & "','" & row("MCC_BATCHRQD") & "','" & row("MCC_STOCKABLE") & "','" & row("ITN_GENDISPER") & "','" & row("ITN_MRP") & "','" & row("ITN_ORIGINALMRP") & "','" & row("TXC_DESC") & "','" & row("TX_CODE") & "','" & row("TXN_SALPER") & "','" & row("Itn_Sgstper") & "','" & row("Itn_Cgstper") & "','" & row("Itc_Drgcode") & "','" & CodeType & "','" & sId & "','" & row("TXN_CESSPER") & "');"">" & MedName & "</a></li>")
                     ElseIf row("SC_STATUS") = "Y" Then
                         If row("INS_APPROVALREQ") = "Y" Then
-                            ListJson.AppendLine("<li style ='background-color :rgb(193,171,255) ;'><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(row("ITC_DESC")) & "','" & Server.UrlEncode(row("IT_CODE")) & "','" & row("MC_CODE") & "','" & row("MCC_ALIAS") & "','" & row("ITC_DEFSALETYPE") & "','" & row("INS_APPROVALREQ") & "','" & row("SC_STATUS") & "','" & row("UNC_ALIAS") & "','" & row("ITC_BREAKABLE") & "','" & row("ITN_BREAKQTY") & "','" & row("MCC_BATCHRQD") & "','" & row("MCC_STOCKABLE") & "','" & row("ITN_GENDISPER") & "','" & row("ITN_MRP") & "','" & row("ITN_ORIGINALMRP") & "','" & row("TXC_DESC") & "','" & row("TX_CODE") & "','" & row("TXN_SALPER") & "','" & row("Itn_Sgstper") & "','" & row("Itn_Cgstper") & "','" & row("Itc_Drgcode") & "','" & CodeType & "','" & sId & "','" & row("TXN_CESSPER") & "');"">" & MedName & "</a></li>")
+                            ListHtml.AppendLine("<li style ='background-color :rgb(193,171,255) ;'><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(row("ITC_DESC")) & "','" & Server.UrlEncode(row("IT_CODE")) & "','" & row("MC_CODE") & "','" & row("MCC_ALIAS") & "','" & row("ITC_DEFSALETYPE") & "','" & row("INS_APPROVALREQ") & "','" & row("SC_STATUS") & "','" & row("UNC_ALIAS") & "','" & row("ITC_BREAKABLE") & "','" & row("ITN_BREAKQTY") & "','" & row("MCC_BATCHRQD") & "','" & row("MCC_STOCKABLE") & "','" & row("ITN_GENDISPER") & "','" & row("ITN_MRP") & "','" & row("ITN_ORIGINALMRP") & "','" & row("TXC_DESC") & "','" & row("TX_CODE") & "','" & row("TXN_SALPER") & "','" & row("Itn_Sgstper") & "','" & row("Itn_Cgstper") & "','" & row("Itc_Drgcode") & "','" & CodeType & "','" & sId & "','" & row("TXN_CESSPER") & "');"">" & MedName & "</a></li>")
                         Else
-                            ListJson.AppendLine("<li  style ='background-color :rgb(255,193,171) ;'><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(row("ITC_DESC")) & "','" & Server.UrlEncode(row("IT_CODE")) & "','" & row("MC_CODE") & "','" & row("MCC_ALIAS") & "','" & row("ITC_DEFSALETYPE") & "','" & row("INS_APPROVALREQ") & "','" & row("SC_STATUS") & "','" & row("UNC_ALIAS") & "','" & row("ITC_BREAKABLE") & "','" & row("ITN_BREAKQTY") & "','" & row("MCC_BATCHRQD") & "','" & row("MCC_STOCKABLE") & "','" & row("ITN_GENDISPER") & "','" & row("ITN_MRP") & "','" & row("ITN_ORIGINALMRP") & "','" & row("TXC_DESC") & "','" & row("TX_CODE") & "','" & row("TXN_SALPER") & "','" & row("Itn_Sgstper") & "','" & row("Itn_Cgstper") & "','" & row("Itc_Drgcode") & "','" & CodeType & "','" & sId & "','" & row("TXN_CESSPER") & "');"">" & MedName & "</a></li>")
+                            ListHtml.AppendLine("<li  style ='background-color :rgb(255,193,171) ;'><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(row("ITC_DESC")) & "','" & Server.UrlEncode(row("IT_CODE")) & "','" & row("MC_CODE") & "','" & row("MCC_ALIAS") & "','" & row("ITC_DEFSALETYPE") & "','" & row("INS_APPROVALREQ") & "','" & row("SC_STATUS") & "','" & row("UNC_ALIAS") & "','" & row("ITC_BREAKABLE") & "','" & row("ITN_BREAKQTY") & "','" & row("MCC_BATCHRQD") & "','" & row("MCC_STOCKABLE") & "','" & row("ITN_GENDISPER") & "','" & row("ITN_MRP") & "','" & row("ITN_ORIGINALMRP") & "','" & row("TXC_DESC") & "','" & row("TX_CODE") & "','" & row("TXN_SALPER") & "','" & row("Itn_Sgstper") & "','" & row("Itn_Cgstper") & "','" & row("Itc_Drgcode") & "','" & CodeType & "','" & sId & "','" & row("TXN_CESSPER") & "');"">" & MedName & "</a></li>")
                         End If
                     Else
-                        ListJson.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(row("ITC_DESC")) & "','" & Server.UrlEncode(row("IT_CODE")) & "','" & row("MC_CODE") & "','" & row("MCC_ALIAS") & "','" & row("ITC_DEFSALETYPE") & "','" & row("INS_APPROVALREQ") & "','" & row("SC_STATUS") & "','" & row("UNC_ALIAS") & "','" & row("ITC_BREAKABLE") & "','" & row("ITN_BREAKQTY") & "','" & row("MCC_BATCHRQD") & "','" & row("MCC_STOCKABLE") & "','" & row("ITN_GENDISPER") & "','" & row("ITN_MRP") & "','" & row("ITN_ORIGINALMRP") & "','" & row("TXC_DESC") & "','" & row("TX_CODE") & "','" & row("TXN_SALPER") & "','" & row("Itn_Sgstper") & "','" & row("Itn_Cgstper") & "','" & row("Itc_Drgcode") & "','" & CodeType & "','" & sId & "','" & row("TXN_CESSPER") & "');"">" & MedName & "</a></li>")
+                        ListHtml.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(row("ITC_DESC")) & "','" & Server.UrlEncode(row("IT_CODE")) & "','" & row("MC_CODE") & "','" & row("MCC_ALIAS") & "','" & row("ITC_DEFSALETYPE") & "','" & row("INS_APPROVALREQ") & "','" & row("SC_STATUS") & "','" & row("UNC_ALIAS") & "','" & row("ITC_BREAKABLE") & "','" & row("ITN_BREAKQTY") & "','" & row("MCC_BATCHRQD") & "','" & row("MCC_STOCKABLE") & "','" & row("ITN_GENDISPER") & "','" & row("ITN_MRP") & "','" & row("ITN_ORIGINALMRP") & "','" & row("TXC_DESC") & "','" & row("TX_CODE") & "','" & row("TXN_SALPER") & "','" & row("Itn_Sgstper") & "','" & row("Itn_Cgstper") & "','" & row("Itc_Drgcode") & "','" & CodeType & "','" & sId & "','" & row("TXN_CESSPER") & "');"">" & MedName & "</a></li>")
                     End If
 
                 Next
 
                 If dt.Rows.Count > 0 Then
-                    ListJson.AppendLine("</Ul>")
+                    ListHtml.AppendLine("</Ul>")
                 End If
-                Response.Write(ListJson.ToString)
+                Response.Write(ListHtml.ToString)
             End If
         Catch ex As Exception
             fn.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")

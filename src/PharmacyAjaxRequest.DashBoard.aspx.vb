@@ -47,10 +47,10 @@ Partial Public Class PharmacyAjaxRequest
         Dim SearchDate1 As Date
         Dim inpatientcount As Int32 = 0
         Dim cashpatientcount As Int32 = 0
-        Dim OutPendingCount As Int32
-        Dim InPendingCount As Int32
-        Dim CrDrPendingCount As Int32
-        Dim TotalpendingCount As Int32 = 0
+        Dim OPBillCount As Int32
+        Dim IPBillCount As Int32
+        Dim BillTypeCount As Int32
+        Dim TotalBillCount As Int32 = 0
         Dim strLicId As String
         objGen = New GenFunction
 
@@ -237,7 +237,7 @@ Partial Public Class PharmacyAjaxRequest
             sb.AppendLine(" </div> ")
             sb.AppendLine(" </div> ")
 
-            TotalpendingCount = 0
+            TotalBillCount = 0
             Criteria1 = ""
             ds = New DataTable
 
@@ -254,40 +254,40 @@ Partial Public Class PharmacyAjaxRequest
             ' The side summary counts are taken again from the same table with the same type and
             ' cancel rule, so they agree with the bill table. They are listed in a different
             ' order: OP, IP, Credit, Cash, Complimentary.
-            OutPendingCount = dt.Select("[BMC_CACR]='O' And [BMC_CANCEL]=' '").Count
-            TotalpendingCount = TotalpendingCount + OutPendingCount
+            OPBillCount = dt.Select("[BMC_CACR]='O' And [BMC_CANCEL]=' '").Count
+            TotalBillCount = TotalBillCount + OPBillCount
             sb.AppendLine("     <div class='SummaryMain'>                                        ")
-            sb.AppendLine("     	<div class='SummaryCount'>" & OutPendingCount & "</div>")
+            sb.AppendLine("     	<div class='SummaryCount'>" & OPBillCount & "</div>")
             sb.AppendLine("         <div class='SummaryNote'>OP Bills</div>        ")
             sb.AppendLine("     </div>")
 
-            InPendingCount = dt.Select("[BMC_CACR]='I' And [BMC_CANCEL]=' '").Count
-            TotalpendingCount = TotalpendingCount + InPendingCount
+            IPBillCount = dt.Select("[BMC_CACR]='I' And [BMC_CANCEL]=' '").Count
+            TotalBillCount = TotalBillCount + IPBillCount
             sb.AppendLine("      <div class='SummaryMain'>                                       ")
-            sb.AppendLine("     	<div class='SummaryCount'>" & InPendingCount & "</div> ")
+            sb.AppendLine("     	<div class='SummaryCount'>" & IPBillCount & "</div> ")
             sb.AppendLine("         <div class='SummaryNote'>IP Bills</div>        ")
             sb.AppendLine("     </div>  ")
 
-            CrDrPendingCount = dt.Select("[BMC_CACR]='R' And [BMC_CANCEL]=' '").Count
-            TotalpendingCount = TotalpendingCount + CrDrPendingCount
+            BillTypeCount = dt.Select("[BMC_CACR]='R' And [BMC_CANCEL]=' '").Count
+            TotalBillCount = TotalBillCount + BillTypeCount
             sb.AppendLine("     <div class='SummaryMain'>                                        ")
-            sb.AppendLine("     	<div class='SummaryCount'>" & CrDrPendingCount & "</div>")
+            sb.AppendLine("     	<div class='SummaryCount'>" & BillTypeCount & "</div>")
             sb.AppendLine("         <div class='SummaryNote'>Credit Bills</div>              ")
             sb.AppendLine("     </div>")
 
-            ' CrDrPendingCount is reused for each type, so every count must be appended before the
+            ' BillTypeCount is reused for each type, so every count must be appended before the
             ' next Select overwrites it.
-            CrDrPendingCount = dt.Select("[BMC_CACR]='C' And [BMC_CANCEL]=' '").Count
-            TotalpendingCount = TotalpendingCount + CrDrPendingCount
+            BillTypeCount = dt.Select("[BMC_CACR]='C' And [BMC_CANCEL]=' '").Count
+            TotalBillCount = TotalBillCount + BillTypeCount
             sb.AppendLine("     <div class='SummaryMain'>                                        ")
-            sb.AppendLine("     	<div class='SummaryCount'>" & CrDrPendingCount & "</div>")
+            sb.AppendLine("     	<div class='SummaryCount'>" & BillTypeCount & "</div>")
             sb.AppendLine("         <div class='SummaryNote'>Cash Bills</div>           ")
             sb.AppendLine("     </div> ")
 
-            CrDrPendingCount = dt.Select("[BMC_CACR]='M' And [BMC_CANCEL]=' '").Count
-            TotalpendingCount = TotalpendingCount + CrDrPendingCount
+            BillTypeCount = dt.Select("[BMC_CACR]='M' And [BMC_CANCEL]=' '").Count
+            TotalBillCount = TotalBillCount + BillTypeCount
             sb.AppendLine("     <div class='SummaryMain'>                                        ")
-            sb.AppendLine("     	<div class='SummaryCount'>" & CrDrPendingCount & "</div>")
+            sb.AppendLine("     	<div class='SummaryCount'>" & BillTypeCount & "</div>")
             sb.AppendLine("         <div class='SummaryNote'>Complimentary Bills</div>  ")
             sb.AppendLine("     </div>")
 
@@ -295,7 +295,7 @@ Partial Public Class PharmacyAjaxRequest
             ' The total is the sum of the five type counts and leaves out cancelled and other
             ' types. For example, 3 OP, 1 IP, 2 credit, 4 cash and 0 complimentary give 10.
             sb.AppendLine("     <div class='SummaryMain'>                                        ")
-            sb.AppendLine("     	<div class='SummaryCount'>" & TotalpendingCount & "</div>")
+            sb.AppendLine("     	<div class='SummaryCount'>" & TotalBillCount & "</div>")
             sb.AppendLine("         <div class='SummaryNote'><b class='DocName'>Total Bills</b></div>  ")
             sb.AppendLine("     </div>")
 

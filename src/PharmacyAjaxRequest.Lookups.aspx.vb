@@ -19,11 +19,11 @@ Partial Public Class PharmacyAjaxRequest
     ''' description and code to InsertDiscountAuthorityList. Failures are logged, not rethrown.
     ''' </summary>
     Private Sub Billing_GetDiscAuthorityList(Optional ByVal SearchVal As String = "")
-        Dim _PharBll As New BillingBLL
+        Dim _BillBll As New BillingBLL
         Dim _DT As New DataTable
         Dim _HTML As New StringBuilder
         Try
-            _DT = _PharBll.GetDiscAuthorityList(SearchVal)
+            _DT = _BillBll.GetDiscAuthorityList(SearchVal)
             If _DT.Rows.Count > 0 Then
                 _HTML.AppendLine("<Ul>")
                 For Each dr As DataRow In _DT.Rows
@@ -44,11 +44,11 @@ Partial Public Class PharmacyAjaxRequest
         End Try
     End Sub
     Private Sub Billing_GetDiscCategoryList(Optional ByVal SearchVal As String = "")
-        Dim _PharBll As New BillingBLL
+        Dim _BillBll As New BillingBLL
         Dim _DT As New DataTable
         Dim _HTML As New StringBuilder
         Try
-            _DT = _PharBll.GetDiscCategoryList(SearchVal, "")
+            _DT = _BillBll.GetDiscCategoryList(SearchVal, "")
             If _DT.Rows.Count > 0 Then
                 _HTML.AppendLine("<Ul>")
                 For Each dr As DataRow In _DT.Rows

@@ -18,7 +18,7 @@ Partial Public Class PharmacyAjaxRequest
         Dim Search_ As String()
         Dim tmpVal As Decimal = "1"
         Dim IsOldActive As String = ""
-        Dim color As String = ""
+        Dim displayText As String = ""
 
         Try
 
@@ -36,12 +36,12 @@ Partial Public Class PharmacyAjaxRequest
                     Search_ = SearchVal.Split(" ")
                     ' The description is HTML-encoded before any highlight markup is added, so
                     ' markup from the data is shown as text while the highlight tags stay live.
-                    color = HttpUtility.HtmlEncode(dr.Item("ITC_DESC").ToString)
+                    displayText = HttpUtility.HtmlEncode(dr.Item("ITC_DESC").ToString)
                     For i = 0 To Search_.Count - 1
-                        If Search_(i).Length > 0 Then color = MarkSearchTerm(color, Search_(i), "<<", ">>")
+                        If Search_(i).Length > 0 Then displayText = MarkSearchTerm(displayText, Search_(i), "<<", ">>")
                     Next
-                    color = color.Replace("<<", "<span style='color:red'>")
-                    color = color.Replace(">>", "</span>")
+                    displayText = displayText.Replace("<<", "<span style='color:red'>")
+                    displayText = displayText.Replace(">>", "</span>")
                     ' Card or cash items ("M"), or calls with no scheme code, are never coloured.
                     ' Otherwise only scheme items (SC_STATUS "Y") are coloured: a violet
                     ' background when insurance approval is required and a peach background when
@@ -49,17 +49,17 @@ Partial Public Class PharmacyAjaxRequest
                     If paymentmode = "M" Or schemecode = "" Then
                         ' IT_CODE is URL-encoded before script escaping, so InsertMedicineList
                         ' receives the URL-encoded form of the code.
-                        stb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(dr.Item("ITC_DESC")) & "','" & ScriptArgument(Server.UrlEncode(dr.Item("IT_CODE"))) & "','" & ScriptArgument(dr.Item("UNC_ALIAS")) & "','" & ScriptArgument(dr.Item("ITC_BREAKABLE")) & "','" & ScriptArgument(dr.Item("ITN_BREAKQTY")) & "','" & ScriptArgument(dr.Item("MCC_BATCHRQD")) & "','" & ScriptArgument(dr.Item("MCC_STOCKABLE")) & "','" & ScriptArgument(sId) & "','" & ScriptArgument(dr.Item("ITN_MRP")) & "','" & ScriptArgument(dr.Item("ITN_GENDISPER")) & "','" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("INS_APPROVALREQ")) & "','" & ScriptArgument(dr.Item("SC_STATUS")) & "','" & ScriptArgument(dr.Item("ITC_DEFSALETYPE")) & "','" & ScriptArgument(dr.Item("ITN_PACK")) & "','" & ScriptArgument(dr.Item("ITN_STRIP")) & "');"">" & color & "</a></li>")
+                        stb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(dr.Item("ITC_DESC")) & "','" & ScriptArgument(Server.UrlEncode(dr.Item("IT_CODE"))) & "','" & ScriptArgument(dr.Item("UNC_ALIAS")) & "','" & ScriptArgument(dr.Item("ITC_BREAKABLE")) & "','" & ScriptArgument(dr.Item("ITN_BREAKQTY")) & "','" & ScriptArgument(dr.Item("MCC_BATCHRQD")) & "','" & ScriptArgument(dr.Item("MCC_STOCKABLE")) & "','" & ScriptArgument(sId) & "','" & ScriptArgument(dr.Item("ITN_MRP")) & "','" & ScriptArgument(dr.Item("ITN_GENDISPER")) & "','" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("INS_APPROVALREQ")) & "','" & ScriptArgument(dr.Item("SC_STATUS")) & "','" & ScriptArgument(dr.Item("ITC_DEFSALETYPE")) & "','" & ScriptArgument(dr.Item("ITN_PACK")) & "','" & ScriptArgument(dr.Item("ITN_STRIP")) & "');"">" & displayText & "</a></li>")
                     Else
                         If dr.Item("SC_STATUS") = "Y" Then
                             'Color code added if approval is required 
                             If dr.Item("INS_APPROVALREQ") = "Y" Then
-                                stb.AppendLine("<li style ='" & "background-color :rgb(193,171,255) ;" & "'><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(dr.Item("ITC_DESC")) & "','" & ScriptArgument(Server.UrlEncode(dr.Item("IT_CODE"))) & "','" & ScriptArgument(dr.Item("UNC_ALIAS")) & "','" & ScriptArgument(dr.Item("ITC_BREAKABLE")) & "','" & ScriptArgument(dr.Item("ITN_BREAKQTY")) & "','" & ScriptArgument(dr.Item("MCC_BATCHRQD")) & "','" & ScriptArgument(dr.Item("MCC_STOCKABLE")) & "','" & ScriptArgument(sId) & "','" & ScriptArgument(dr.Item("ITN_MRP")) & "','" & ScriptArgument(dr.Item("ITN_GENDISPER")) & "','" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("INS_APPROVALREQ")) & "','" & ScriptArgument(dr.Item("SC_STATUS")) & "','" & ScriptArgument(dr.Item("ITC_DEFSALETYPE")) & "','" & ScriptArgument(dr.Item("ITN_PACK")) & "','" & ScriptArgument(dr.Item("ITN_STRIP")) & "');"">" & color & "</a></li>")
+                                stb.AppendLine("<li style ='" & "background-color :rgb(193,171,255) ;" & "'><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(dr.Item("ITC_DESC")) & "','" & ScriptArgument(Server.UrlEncode(dr.Item("IT_CODE"))) & "','" & ScriptArgument(dr.Item("UNC_ALIAS")) & "','" & ScriptArgument(dr.Item("ITC_BREAKABLE")) & "','" & ScriptArgument(dr.Item("ITN_BREAKQTY")) & "','" & ScriptArgument(dr.Item("MCC_BATCHRQD")) & "','" & ScriptArgument(dr.Item("MCC_STOCKABLE")) & "','" & ScriptArgument(sId) & "','" & ScriptArgument(dr.Item("ITN_MRP")) & "','" & ScriptArgument(dr.Item("ITN_GENDISPER")) & "','" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("INS_APPROVALREQ")) & "','" & ScriptArgument(dr.Item("SC_STATUS")) & "','" & ScriptArgument(dr.Item("ITC_DEFSALETYPE")) & "','" & ScriptArgument(dr.Item("ITN_PACK")) & "','" & ScriptArgument(dr.Item("ITN_STRIP")) & "');"">" & displayText & "</a></li>")
                             Else
-                                stb.AppendLine("<li " & " style ='" & "background-color :rgb(255,193,171) ;" & "'><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(dr.Item("ITC_DESC")) & "','" & ScriptArgument(Server.UrlEncode(dr.Item("IT_CODE"))) & "','" & ScriptArgument(dr.Item("UNC_ALIAS")) & "','" & ScriptArgument(dr.Item("ITC_BREAKABLE")) & "','" & ScriptArgument(dr.Item("ITN_BREAKQTY")) & "','" & ScriptArgument(dr.Item("MCC_BATCHRQD")) & "','" & ScriptArgument(dr.Item("MCC_STOCKABLE")) & "','" & ScriptArgument(sId) & "','" & ScriptArgument(dr.Item("ITN_MRP")) & "','" & ScriptArgument(dr.Item("ITN_GENDISPER")) & "','" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("INS_APPROVALREQ")) & "','" & ScriptArgument(dr.Item("SC_STATUS")) & "','" & ScriptArgument(dr.Item("ITC_DEFSALETYPE")) & "','" & ScriptArgument(dr.Item("ITN_PACK")) & "','" & ScriptArgument(dr.Item("ITN_STRIP")) & "');"">" & color & "</a></li>")
+                                stb.AppendLine("<li " & " style ='" & "background-color :rgb(255,193,171) ;" & "'><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(dr.Item("ITC_DESC")) & "','" & ScriptArgument(Server.UrlEncode(dr.Item("IT_CODE"))) & "','" & ScriptArgument(dr.Item("UNC_ALIAS")) & "','" & ScriptArgument(dr.Item("ITC_BREAKABLE")) & "','" & ScriptArgument(dr.Item("ITN_BREAKQTY")) & "','" & ScriptArgument(dr.Item("MCC_BATCHRQD")) & "','" & ScriptArgument(dr.Item("MCC_STOCKABLE")) & "','" & ScriptArgument(sId) & "','" & ScriptArgument(dr.Item("ITN_MRP")) & "','" & ScriptArgument(dr.Item("ITN_GENDISPER")) & "','" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("INS_APPROVALREQ")) & "','" & ScriptArgument(dr.Item("SC_STATUS")) & "','" & ScriptArgument(dr.Item("ITC_DEFSALETYPE")) & "','" & ScriptArgument(dr.Item("ITN_PACK")) & "','" & ScriptArgument(dr.Item("ITN_STRIP")) & "');"">" & displayText & "</a></li>")
                             End If
                         Else
-                            stb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(dr.Item("ITC_DESC")) & "','" & ScriptArgument(Server.UrlEncode(dr.Item("IT_CODE"))) & "','" & ScriptArgument(dr.Item("UNC_ALIAS")) & "','" & ScriptArgument(dr.Item("ITC_BREAKABLE")) & "','" & ScriptArgument(dr.Item("ITN_BREAKQTY")) & "','" & ScriptArgument(dr.Item("MCC_BATCHRQD")) & "','" & ScriptArgument(dr.Item("MCC_STOCKABLE")) & "','" & ScriptArgument(sId) & "','" & ScriptArgument(dr.Item("ITN_MRP")) & "','" & ScriptArgument(dr.Item("ITN_GENDISPER")) & "','" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("INS_APPROVALREQ")) & "','" & ScriptArgument(dr.Item("SC_STATUS")) & "','" & ScriptArgument(dr.Item("ITC_DEFSALETYPE")) & "','" & ScriptArgument(dr.Item("ITN_PACK")) & "','" & ScriptArgument(dr.Item("ITN_STRIP")) & "');"">" & color & "</a></li>")
+                            stb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineList('" & ScriptArgument(dr.Item("ITC_DESC")) & "','" & ScriptArgument(Server.UrlEncode(dr.Item("IT_CODE"))) & "','" & ScriptArgument(dr.Item("UNC_ALIAS")) & "','" & ScriptArgument(dr.Item("ITC_BREAKABLE")) & "','" & ScriptArgument(dr.Item("ITN_BREAKQTY")) & "','" & ScriptArgument(dr.Item("MCC_BATCHRQD")) & "','" & ScriptArgument(dr.Item("MCC_STOCKABLE")) & "','" & ScriptArgument(sId) & "','" & ScriptArgument(dr.Item("ITN_MRP")) & "','" & ScriptArgument(dr.Item("ITN_GENDISPER")) & "','" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("INS_APPROVALREQ")) & "','" & ScriptArgument(dr.Item("SC_STATUS")) & "','" & ScriptArgument(dr.Item("ITC_DEFSALETYPE")) & "','" & ScriptArgument(dr.Item("ITN_PACK")) & "','" & ScriptArgument(dr.Item("ITN_STRIP")) & "');"">" & displayText & "</a></li>")
                         End If
                     End If
 
@@ -91,7 +91,7 @@ Partial Public Class PharmacyAjaxRequest
         Dim Search_ As String()
         Dim tmpVal As Decimal = "1"
         Dim IsOldActive As String = ""
-        Dim color As String = ""
+        Dim displayText As String = ""
 
         Try
             dt.Clear()
@@ -103,21 +103,21 @@ Partial Public Class PharmacyAjaxRequest
 
                 For Each dr As DataRow In dt.Rows
                     Search_ = SearchVal.Split(" ")
-                    color = HttpUtility.HtmlEncode(dr.Item("MCC_ALIAS").ToString)
+                    displayText = HttpUtility.HtmlEncode(dr.Item("MCC_ALIAS").ToString)
                     For i = 0 To Search_.Count - 1
                         ' Placeholder marks are used while terms are processed one after another.
                         ' If real span markup were inserted here, a later term such as "red" or
                         ' "span" would match inside the tag that was just added.
-                        If Search_(i).Length > 0 Then color = MarkSearchTerm(color, Search_(i), "<<", ">>")
+                        If Search_(i).Length > 0 Then displayText = MarkSearchTerm(displayText, Search_(i), "<<", ">>")
                     Next
                     ' The placeholders are swapped for markup only after all terms are done.
                     ' Literal angle brackets in the description are already encoded at this point,
                     ' so every "<<" or ">>" comes from a mark.
-                    color = color.Replace("<<", "<span style='color:red'>")
-                    color = color.Replace(">>", "</span>")
+                    displayText = displayText.Replace("<<", "<span style='color:red'>")
+                    displayText = displayText.Replace(">>", "</span>")
                     ' The alias, description and code go to the client unmarked; only the
                     ' displayed text carries highlighting.
-                    stb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineListAlias('" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("MCC_DESC")) & "','" & ScriptArgument(dr.Item("MC_CODE")) & "');"">" & color & "</a></li>")
+                    stb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineListAlias('" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("MCC_DESC")) & "','" & ScriptArgument(dr.Item("MC_CODE")) & "');"">" & displayText & "</a></li>")
                 Next
                 If dt.Rows.Count > 0 Then
                     stb.AppendLine("</Ul>")
@@ -142,7 +142,7 @@ Partial Public Class PharmacyAjaxRequest
         Dim Search_ As String()
         Dim tmpVal As Decimal = "1"
         Dim IsOldActive As String = ""
-        Dim color As String = ""
+        Dim displayText As String = ""
 
         Try
             dt.Clear()
@@ -156,16 +156,16 @@ Partial Public Class PharmacyAjaxRequest
                     Search_ = SearchVal.Split(" ")
                     ' This list shows and highlights the description rather than the alias, but
                     ' passes the same three values to the same client function.
-                    color = HttpUtility.HtmlEncode(dr.Item("MCC_DESC").ToString)
+                    displayText = HttpUtility.HtmlEncode(dr.Item("MCC_DESC").ToString)
                     For i = 0 To Search_.Count - 1
                         ' Each term is marked separately, so "para 500" highlights both words
                         ' wherever each one appears.
-                        If Search_(i).Length > 0 Then color = MarkSearchTerm(color, Search_(i), "<<", ">>")
+                        If Search_(i).Length > 0 Then displayText = MarkSearchTerm(displayText, Search_(i), "<<", ">>")
                     Next
 
-                    color = color.Replace("<<", "<span style='color:red'>")
-                    color = color.Replace(">>", "</span>")
-                    stb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineListAlias('" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("MCC_DESC")) & "','" & ScriptArgument(dr.Item("MC_CODE")) & "');"">" & color & "</a></li>")
+                    displayText = displayText.Replace("<<", "<span style='color:red'>")
+                    displayText = displayText.Replace(">>", "</span>")
+                    stb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedicineListAlias('" & ScriptArgument(dr.Item("MCC_ALIAS")) & "','" & ScriptArgument(dr.Item("MCC_DESC")) & "','" & ScriptArgument(dr.Item("MC_CODE")) & "');"">" & displayText & "</a></li>")
                 Next
                 If dt.Rows.Count > 0 Then
                     stb.AppendLine("</Ul>")
@@ -191,7 +191,7 @@ Partial Public Class PharmacyAjaxRequest
         Dim tmpVal As Decimal = "1"
         Dim IsOldActive As String = ""
 
-        Dim color As String = ""
+        Dim displayText As String = ""
         Try
 
             dt.Clear()
@@ -206,17 +206,17 @@ Partial Public Class PharmacyAjaxRequest
 
                 For Each dr As DataRow In dt.Rows
                     Search_ = SearchVal.Split(" ")
-                    color = HttpUtility.HtmlEncode(dr.Item("ITC_DESC").ToString)
+                    displayText = HttpUtility.HtmlEncode(dr.Item("ITC_DESC").ToString)
                     For i = 0 To Search_.Count - 1
-                        If Search_(i).Length > 0 Then color = MarkSearchTerm(color, Search_(i), "<<", ">>")
+                        If Search_(i).Length > 0 Then displayText = MarkSearchTerm(displayText, Search_(i), "<<", ">>")
                     Next
 
-                    color = color.Replace("<<", "<span style='color:red'>")
-                    color = color.Replace(">>", "</span>")
+                    displayText = displayText.Replace("<<", "<span style='color:red'>")
+                    displayText = displayText.Replace(">>", "</span>")
 
                     ' InsertMedList receives the item code first and the description second, which
                     ' is a different order from the alias handlers.
-                    stb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedList('" & ScriptArgument(dr.Item("IT_CODE")) & "','" & ScriptArgument(dr.Item("ITC_DESC")) & "','" & ScriptArgument(dr.Item("MC_CODE")) & "');"">" & color & "</a></li>")
+                    stb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertMedList('" & ScriptArgument(dr.Item("IT_CODE")) & "','" & ScriptArgument(dr.Item("ITC_DESC")) & "','" & ScriptArgument(dr.Item("MC_CODE")) & "');"">" & displayText & "</a></li>")
 
                 Next
                 If dt.Rows.Count > 0 Then

@@ -18,7 +18,7 @@ Partial Class PharmacyAjaxRequest
         Dim allowbillcancel As String = ""
         Dim allowbillview As String = ""
         Dim sb As New StringBuilder
-        Dim patcode As String = ""
+        Dim reqcondt As String = ""
         Dim id As Integer = 0
         Dim wcondt As String = ""
         Dim objSettings As New SettingsBLL
@@ -195,7 +195,7 @@ Partial Class PharmacyAjaxRequest
                 Dim dtB As DataTable
                 dtB = hicom.PB_BilledDetails(dRow("BMC_SLNO"), False, False, "")
                 Dim opcslno As String = IIf(IsDBNull(dtB.Rows(0)("opc_slno")), "BLANK", dtB.Rows(0)("opc_slno").ToString())
-                Dim dt As String = Convert.ToDateTime(dRow("BMD_DATE")).ToString("dd/MM/yyyy hh:mm:ss tt")
+                Dim billdate As String = Convert.ToDateTime(dRow("BMD_DATE")).ToString("dd/MM/yyyy hh:mm:ss tt")
                 Dim strrefund As String = "0"
                 strrefund = hicom.GetRefundAmount(dRow("BMC_SLNO"))
                 id = id + 1
@@ -204,7 +204,7 @@ Partial Class PharmacyAjaxRequest
                 sb.AppendLine("<td style='width:5px'></td>")
                 sb.AppendLine("<td>" & id & "</td>")
                 sb.AppendLine("<td style='width:5px'></td>")
-                sb.AppendLine("<td>" & dt.ToString() & " <input id='cancel' type='hidden'  data-cancel='" & HttpUtility.HtmlEncode(Convert.ToString(dRow("BMC_CANCEL"))) & "' class ='noclass' />   </td>")
+                sb.AppendLine("<td>" & billdate & " <input id='cancel' type='hidden'  data-cancel='" & HttpUtility.HtmlEncode(Convert.ToString(dRow("BMC_CANCEL"))) & "' class ='noclass' />   </td>")
                 sb.AppendLine("<td style='width:5px'></td>")
                 sb.AppendLine("<td>" & HttpUtility.HtmlEncode(Convert.ToString(dRow("BM_NO"))) & " <input id='slno' type='hidden'  data-slno='" & HttpUtility.HtmlEncode(Convert.ToString(dRow("BMC_SLNO"))) & "' class ='noclass' />   <input id='opcslno' type='hidden'  data-opcslno='" & HttpUtility.HtmlEncode(opcslno) & "' class ='noclass' /></td>")
                 sb.AppendLine("<td style='width:5px'></td>")
@@ -296,9 +296,9 @@ Partial Class PharmacyAjaxRequest
             Dim billcount As Integer = 0
             Dim refundamt As String = ""
             Dim dtReq As New DataTable
-            patcode = patcode & "PATDRGREQMST.DRC_MHCODE  ='" & IIf(Session("HoCode") <> Nothing, Session("HoCode"), "") & "'"
-            patcode = patcode & " and TRUNC (PATDRGREQMST.DRD_DATE) = TO_DATE ('" & dtt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy')  "
-            dtReq = hicom.GetPendingRequest(patcode, "all")
+            reqcondt = reqcondt & "PATDRGREQMST.DRC_MHCODE  ='" & IIf(Session("HoCode") <> Nothing, Session("HoCode"), "") & "'"
+            reqcondt = reqcondt & " and TRUNC (PATDRGREQMST.DRD_DATE) = TO_DATE ('" & dtt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy')  "
+            dtReq = hicom.GetPendingRequest(reqcondt, "all")
             sb.AppendLine("         <div id='DivRightSummary' class='LGShadow'  style='height: 464px;'>                  ")
             sb.AppendLine(" 	<h1 style='margin-top: 0px;'>Summary Information</h1>             ")
             sb.AppendLine("      <!-- Summary Values and Notes -->                               ")
