@@ -19,7 +19,6 @@ Partial Public Class PharmacyAjaxRequest
         Dim objPhBLL As New Cylaza.Mediware.CAS.Domain.PharmacyBLL
         Dim objDataTable As New DataTable
         Dim objstrBuilder As New StringBuilder
-        Dim strvalueexpr As String
         Dim strname As String = ""
 
 
@@ -37,7 +36,6 @@ Partial Public Class PharmacyAjaxRequest
 
                 strname = HighlightWords(objRow("ICC_DESC").ToString, arrWords)
 
-                strvalueexpr = ""
                 objstrBuilder.AppendLine("<li><a href=""javascript:InsertDiagnosis('" & JsArg(objRow("IC_CODE").ToString.Trim) & "','" + JsArg(objRow("ICC_DESC").ToString.Trim.Replace("'", "")) + "','" & JsArg(objRow("ICC_VERSION").ToString.Trim) & "','" & JsArg(sMode) & "','" & JsArg(objRow("IT_CODE").ToString.Trim) & "');"">" & strname & "</a></li>")
             Next
 
@@ -59,7 +57,6 @@ Partial Public Class PharmacyAjaxRequest
         Dim objPhBLL As New Cylaza.Mediware.CAS.Domain.PharmacyBLL
         Dim objDataTable As New DataTable
         Dim objstrBuilder As New StringBuilder
-        Dim strvalueexpr As String
         Dim strname As String = ""
         Dim strlimit As String
 
@@ -79,7 +76,6 @@ Partial Public Class PharmacyAjaxRequest
                 strname = HighlightWords(objRow("IC_CODE").ToString.PadRight(12, Chr(32)) + " " + objRow("ICC_DESC").ToString, arrWords)
 
 
-                strvalueexpr = ""
                 objstrBuilder.AppendLine("<li><a href=""javascript:InsertICD('" & JsArg(objRow("IC_CODE").ToString.Trim) & "','" + JsArg(objRow("ICC_DESC").ToString.Trim.Replace("'", "")) + "','" & JsArg(objRow("ICC_VERSION").ToString.Trim) & "','" & JsArg(sMode) & "','" & JsArg(objRow("IT_CODE").ToString.Trim) & "');"">" & strname & "</a></li>")
             Next
 
@@ -100,7 +96,6 @@ Partial Public Class PharmacyAjaxRequest
         Dim objbll As New Cylaza.Mediware.CAS.Domain.PharmacyBLL
         Dim objtbl As New DataTable
         Dim objstrbuilder As New StringBuilder
-        Dim strvalueexpr As String
         Dim strname As String = ""
         Dim split() As String
         Try
@@ -119,8 +114,6 @@ Partial Public Class PharmacyAjaxRequest
                 End If
 
                 strname = HighlightWords(row("TXC_DESC").ToString, splitWords)
-
-                strvalueexpr = ""
 
                 ' The description comes before the code here, and apostrophes are removed from the
                 ' code.
@@ -211,18 +204,10 @@ Partial Public Class PharmacyAjaxRequest
 
     End Sub
     Private Function MakeNotificationCard(ByVal NotifyId As String, ByVal DisplayCaption As String, ByVal NotificationType As Integer, ByVal NotificationCount As Integer, ByVal RedirectUrl As String, Optional ByVal RequireTitleOnPopup As Boolean = False) As String
-        MakeNotificationCard = ""
-
-        Dim objHTML As String
         ' The count appears both in data-count and in the bubble. RequireTitleOnPopup is written
         ' as "True" or "False".
-        objHTML = "<div id ='" & NotifyId & "' class='NotificationCard' title='" & DisplayCaption & "' data-showtitle='" & RequireTitleOnPopup & "' data-notifytype='" & NotificationType & "' data-count='" & NotificationCount & "' data-url='" & RedirectUrl & "' >" _
+        Return "<div id ='" & NotifyId & "' class='NotificationCard' title='" & DisplayCaption & "' data-showtitle='" & RequireTitleOnPopup & "' data-notifytype='" & NotificationType & "' data-count='" & NotificationCount & "' data-url='" & RedirectUrl & "' >" _
                   & "<span><span class='NotifyBubbleLeft'>" & NotificationCount & "</span> " & DisplayCaption & "</span></div>"
-
-        MakeNotificationCard = objHTML
-
-
-
     End Function
 
     Private Shared Function JsArg(ByVal value As String) As String

@@ -83,34 +83,34 @@ Partial Class PharmacyAjaxRequest
             End If
 
             If IsNothing(billno) = False Then
-                If billno.ToString().Trim().Length > 0 And billno.ToString() <> "0" Then
+                If billno.Trim().Length > 0 And billno <> "0" Then
                     wcondt = wcondt & " and PBILLMAST.BM_NO ='" & billno.Replace("'", "") & "'  "
 
                 End If
             End If
             If IsNothing(ptno) = False Then
-                If ptno.ToString().Trim().Length > 0 And ptno.ToString() <> "" Then
+                If ptno.Trim().Length > 0 And ptno <> "" Then
                     wcondt = wcondt & " and PBILLMAST.PT_NO ='" & ptno.Replace("'", "") & "'  "
 
                 End If
             End If
             If IsNothing(ptname) = False Then
-                If ptname.ToString().Trim().Length > 0 And ptname.ToString() <> "" Then
+                If ptname.Trim().Length > 0 And ptname <> "" Then
                     ptname = ptname.Replace("_", " ")
                     wcondt = wcondt & " and upper(PTC_PTNAME) LIKE '%" & ptname.ToUpper().Replace("'", "") & "%' "
 
                 End If
             End If
             If IsNothing(phno) = False Then
-                If phno.ToString().Trim().Length > 0 And phno.ToString() <> "" Then
+                If phno.Trim().Length > 0 And phno <> "" Then
                     wcondt = wcondt & " and upper(PATIENT.PTC_MOBILE) LIKE '%" & phno.Trim().Replace("'", "") & "%' "
 
                 End If
             End If
 
             If billvalue <> Nothing Then
-                If billvalue.ToString().Trim().Length > 0 Then
-                    If billvalue.ToString() <> "" Then
+                If billvalue.Trim().Length > 0 Then
+                    If billvalue <> "" Then
                         If billvalue.ToUpper() = "ALL" Then
 
                         Else
@@ -121,13 +121,13 @@ Partial Class PharmacyAjaxRequest
                 End If
             End If
             If IsNothing(Request("docode")) = False Then
-                Dim docode As String = Request("docode").ToString()
+                Dim docode As String = Request("docode")
                 If docode.Trim().Length > 0 Then
                     wcondt = wcondt & " and PBILLMAST.do_code ='" & docode.ToUpper().Replace("'", "") & "'  "
 
                 Else
                     If IsNothing(docname) = False Then
-                        If docname.ToString().Trim().Length > 0 And docname.ToString() <> "" Then
+                        If docname.Trim().Length > 0 And docname <> "" Then
                             docname = docname.Replace("_", " ")
 
                             wcondt = wcondt & " and upper(doctor.doc_name) LIKE '%" & docname.ToUpper().Replace("'", "") & "%' "
@@ -138,7 +138,7 @@ Partial Class PharmacyAjaxRequest
 
             Else
                 If IsNothing(docname) = False Then
-                    If docname.ToString().Trim().Length > 0 And docname.ToString() <> "" Then
+                    If docname.Trim().Length > 0 And docname <> "" Then
                         docname = docname.Replace("_", " ")
 
                         wcondt = wcondt & " and upper(doctor.doc_name) LIKE '%" & docname.ToUpper().Replace("'", "") & "%' "
@@ -149,7 +149,7 @@ Partial Class PharmacyAjaxRequest
 
             'ItCode
             If IsNothing(Request("itcode")) = False Then
-                Dim itcode As String = Request("itcode").ToString()
+                Dim itcode As String = Request("itcode")
                 If itcode.Trim().Length > 0 Then
                     wcondt = wcondt & "  AND  pbillmast.bmc_slno IN (SELECT DISTINCT BMC_SLNO FROM PBILLDETL WHERE PBILLDETL.IT_CODE='" & itcode.ToUpper().Replace("'", "") & "')  "
                 End If
@@ -196,8 +196,7 @@ Partial Class PharmacyAjaxRequest
                 dtB = hicom.PB_BilledDetails(dRow("BMC_SLNO"), False, False, "")
                 Dim opcslno As String = IIf(IsDBNull(dtB.Rows(0)("opc_slno")), "BLANK", dtB.Rows(0)("opc_slno").ToString())
                 Dim billdate As String = Convert.ToDateTime(dRow("BMD_DATE")).ToString("dd/MM/yyyy hh:mm:ss tt")
-                Dim strrefund As String = "0"
-                strrefund = hicom.GetRefundAmount(dRow("BMC_SLNO"))
+                Dim strrefund As String = hicom.GetRefundAmount(dRow("BMC_SLNO"))
                 id = id + 1
                 sb.AppendLine("<tr>")
 

@@ -29,7 +29,7 @@ Partial Public Class PharmacyAjaxRequest
 
             retDto = retBll.Retrieve(crit).ElementAtOrDefault(0)
 
-            decimalCount = Convert.ToDecimal(retDto.HospitalDecimal)
+            decimalCount = retDto.HospitalDecimal
 
             Select Case Request("ReqType")
 
@@ -182,7 +182,7 @@ Partial Public Class PharmacyAjaxRequest
         Response.Write(Sq.ToString)
     End Sub
 
-    Private Function PB_SetMHCodeSession(ByVal MHCode As String, ByVal OutCode As String, ByVal CNRCode As String, ByVal outletwise As String, ByVal outlet As String) As String
+    Private Sub PB_SetMHCodeSession(ByVal MHCode As String, ByVal OutCode As String, ByVal CNRCode As String, ByVal outletwise As String, ByVal outlet As String)
         Session.Add("HoCode", MHCode)
         Session.Add("PHCode", OutCode)
         Session.Add("PHCounter", CNRCode)
@@ -192,16 +192,12 @@ Partial Public Class PharmacyAjaxRequest
 
         Response.Write(HttpUtility.HtmlEncode(MHCode))
 
-    End Function
+    End Sub
 
     Private Function PB_CancelBill(ByVal bmcslno As String, ByVal usercode As String, ByVal remarks As String, ByVal ptno As String) As String
 
         Dim pharmacyBll As New PharmacyBLL
-        Dim drCncl As String
-        drCncl = pharmacyBll.PB_BillCancel(bmcslno, Session("UserCode").ToString, remarks.Trim, ptno.Trim, "")
-
-
-        Return (drCncl)
+        Return pharmacyBll.PB_BillCancel(bmcslno, Session("UserCode").ToString, remarks.Trim, ptno.Trim, "")
 
     End Function
 
