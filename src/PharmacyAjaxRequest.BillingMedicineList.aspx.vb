@@ -17,16 +17,14 @@ Partial Public Class PharmacyAjaxRequest
         Dim ListHtml As StringBuilder = New StringBuilder
         Dim CodeType As String
         Dim fn As New GenFunction
-        Dim cnvvalue As Decimal = "0.00"
 
         Dim Amount As String
 
-        Dim MedName, StoDef As String
+        Dim MedName As String
         Dim reminlvl As Decimal
         Dim lowStock As String
         Dim breaksplit() As String
         Dim Stock As Decimal
-        Dim salper As Decimal = "1"
         MedName = ""
         Amount = ""
         Dim Isgen As String = "N"

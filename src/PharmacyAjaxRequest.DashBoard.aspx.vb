@@ -20,7 +20,6 @@ Partial Public Class PharmacyAjaxRequest
     ''' </summary>
     Private Sub PB_GetDashBoard(ByVal Type As String, ByVal FromDate As String, Optional ByVal ToDate As String = "")
         Dim objGen As GenFunction
-        Dim dtView As DateTime
         Dim objPBLL As New PharmacyBLL
         Dim sb As New StringBuilder
         Dim Crit As String
@@ -51,18 +50,12 @@ Partial Public Class PharmacyAjaxRequest
         Dim IPBillCount As Int32
         Dim BillTypeCount As Int32
         Dim TotalBillCount As Int32 = 0
-        Dim strLicId As String
         objGen = New GenFunction
 
         ' The HTML is only written once it is fully built, so a failure anywhere leaves the
         ' response with no partial markup; the error is only logged.
         Try
-            Dim dsCrit As DataTable
             Dim dt As New DataTable
-
-            Dim GetDate As String
-            Dim GetDate2 As String
-
 
             ' An empty or unparseable FromDate falls back to today.
             If (FromDate = "") Then

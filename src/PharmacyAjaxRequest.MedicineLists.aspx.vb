@@ -13,10 +13,8 @@ Partial Public Class PharmacyAjaxRequest
         Dim dt As New DataTable
         Dim stb As New System.Text.StringBuilder
         Dim gf As New GenFunction
-        Dim ITN_COST As Decimal = "0.00"
         Dim i As Integer
         Dim Search_ As String()
-        Dim tmpVal As Decimal = "1"
         Dim IsOldActive As String = ""
         Dim displayText As String = ""
 
@@ -86,10 +84,8 @@ Partial Public Class PharmacyAjaxRequest
         Dim dt As New DataTable
         Dim stb As New System.Text.StringBuilder
         Dim gf As New GenFunction
-        Dim ITN_COST As Decimal = "0.00"
         Dim i As Integer
         Dim Search_ As String()
-        Dim tmpVal As Decimal = "1"
         Dim IsOldActive As String = ""
         Dim displayText As String = ""
 
@@ -137,10 +133,8 @@ Partial Public Class PharmacyAjaxRequest
         Dim dt As New DataTable
         Dim stb As New System.Text.StringBuilder
         Dim gf As New GenFunction
-        Dim ITN_COST As Decimal = "0.00"
         Dim i As Integer
         Dim Search_ As String()
-        Dim tmpVal As Decimal = "1"
         Dim IsOldActive As String = ""
         Dim displayText As String = ""
 
@@ -185,10 +179,8 @@ Partial Public Class PharmacyAjaxRequest
         Dim dt As New DataTable
         Dim stb As New System.Text.StringBuilder
         Dim gf As New GenFunction
-        Dim ITN_COST As Decimal = "0.00"
         Dim i As Integer
         Dim Search_ As String()
-        Dim tmpVal As Decimal = "1"
         Dim IsOldActive As String = ""
 
         Dim displayText As String = ""
